@@ -27,7 +27,7 @@ Friend Class LicenseDateSerializer
 
         gj.Flush()
 
-        Dim by() As Byte = CipherUtil.gd(gj.ToArray, CipherUtil.cw([as]))
+        Dim by() As Byte = CipherUtil.Transform(gj.ToArray, CipherUtil.Transform([as]))
 
         gj.Close()
 
@@ -42,7 +42,7 @@ Friend Class LicenseDateSerializer
         ' objects.
         by.Binder = New DateOnlyBinder
         ' Text that is not valid base64 throws FormatException here.
-        Dim [do]() As Byte = CipherUtil.cw(Convert.FromBase64String(e), CipherUtil.cw([as]))
+        Dim [do]() As Byte = CipherUtil.Transform(Convert.FromBase64String(e), CipherUtil.Transform([as]))
         Dim gi As Date
         Dim gj As New MemoryStream([do])
 

@@ -72,7 +72,7 @@ Public NotInheritable Class IniAccess
             ' The Catch also receives the exception thrown just above, and this suffix test
             ' throws it again. The suffix test alone refuses win.ini or system.ini in any
             ' folder.
-            If LCase(inifile.FullName).EndsWith("\win.ini") Or LCase(inifile.FullName).EndsWith("\system.ini") Then
+            If LCase(inifile.FullName).EndsWith(Path.DirectorySeparatorChar & "win.ini") Or LCase(inifile.FullName).EndsWith(Path.DirectorySeparatorChar & "system.ini") Then
                 Throw IniException.CreateException(IniException.IniExceptionTypes.OnlyPrivateAllowed)
             End If
         End Try

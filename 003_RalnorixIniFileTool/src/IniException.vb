@@ -65,8 +65,8 @@ Public NotInheritable Class IniException
         ' IniExceptionTypes changes which message is looked up.
         Dim errortext As String = [Enum].GetName(GetType(IniExceptionTypes), exceptiontype)
         Dim errormessage As String = LookupMessage(errortext)
-        ' When the resources cannot be loaded, LookupMessage returns the key itself, so equal
-        ' text means no message was found.
+        ' When no message is found, LookupMessage returns the key itself, so equal text means
+        ' no message was found.
         If (errortext = errormessage) Then
             errormessage = "Undefined error"
         End If
@@ -75,13 +75,14 @@ Public NotInheritable Class IniException
         ' failure is swallowed and leaves the earlier message in place.
         If (Not parameters Is Nothing) Then
             Try
-                errormessage = System.String.Format(System.Globalization.CultureInfo.CurrentCulture, errortext, parameters)
+                errormessage = System.String.Format(System.Globalization.CultureInfo.CurrentCulture, errormessage, parameters)
             Catch
             End Try
         End If
 
         If (innerexception Is Nothing) Then
-            ' The constructor passes the text through LookupMessage again.
+            ' The constructor passes the text through LookupMessage again, which keeps a text
+            ' that is no resource key.
             Return New IniException(errormessage)
         Else
             Return New IniException(errormessage, innerexception)
@@ -92,7 +93,8 @@ Public NotInheritable Class IniException
         ' Retrieve the error message or exception with the specified ID value.
         Dim msgText As String = msgId
         ' Any failure while loading resources is swallowed, so building an exception does not
-        ' raise a second one. The caller then gets the key as the message.
+        ' raise a second one. The caller then gets the key as the message, as for a key that
+        ' has no message.
         Try
             ' Lock the access to the static field shared by all exception objects
             SyncLock s_resourceLock
@@ -108,7 +110,7 @@ Public NotInheritable Class IniException
                 End If
 
                 ' From the ResourceManager, obtains a string message for the specified ID
-                msgText = rm.GetString(msgId, Nothing)
+                msgText = If(rm.GetString(msgId, Nothing), msgId)
             End SyncLock
         Catch
         End Try

@@ -13,7 +13,7 @@ Public Class INIFileToolDemoInstaller
     'Refers to the resource location in the registry if available.
     Private resourceLocation As String = "SOFTWARE\Fabrikam, Inc.\Fabrikam INI File Toolkit"
     Private resourceName As String = "VS2003Demo"
-    Private seperator As String = "\"
+    Private seperator As String = Path.DirectorySeparatorChar
 
     Private appTitle As String = "INI File Toolkit Demo Installer" 'title of the message box.
     Private errString As String = "Error occurred installing INI File Toolkit Demo - "
