@@ -75,7 +75,7 @@ Public NotInheritable Class IniException
         ' failure is swallowed and leaves the earlier message in place.
         If (Not parameters Is Nothing) Then
             Try
-                errormessage = System.String.Format(System.Globalization.CultureInfo.CurrentCulture, errormessage, parameters)
+                errormessage = System.String.Format(System.Globalization.CultureInfo.CurrentCulture, errortext, parameters)
             Catch
             End Try
         End If

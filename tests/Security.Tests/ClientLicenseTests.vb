@@ -102,8 +102,7 @@ Public Class ClientLicenseTests
     <Fact>
     Public Sub OnlyARegistrationSignedWithThePublicKeysPairCounts()
         Using rsa As New RSACryptoServiceProvider(1024)
-            Dim license As New ClientLicense("TestApplication", "Secret42", rsa.ToXmlString(False))
-            license.LicenseFilePath = Path.Combine(NewFolder(), "TestApplication.dlsc")
+            Dim license As ClientLicense = NewLicense(key:=rsa)
             license.DemoExpiration = 30
             license.InstallDemo(InstallationModes.SyncAllowDeferred)
             Dim certificate As New XmlDocument

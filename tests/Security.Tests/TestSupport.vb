@@ -9,12 +9,10 @@ Imports Ralnorix.MachineLicense
 
 Friend Module TestSupport
 
-    ' A ClientLicense for a test application, with its license file in a new temporary folder
-    Friend Function NewLicense(Optional ByVal password As String = "Secret42") As ClientLicense
-        Dim license As ClientLicense
-        Using rsa As New RSACryptoServiceProvider(1024)
-            license = New ClientLicense("TestApplication", password, rsa.ToXmlString(False))
-        End Using
+    ' A ClientLicense for a test application, with its license file in a new temporary folder,
+    ' and the public half of the given key or of a new one
+    Friend Function NewLicense(Optional ByVal password As String = "Secret42", Optional ByVal key As RSA = Nothing) As ClientLicense
+        Dim license As New ClientLicense("TestApplication", password, If(key, New RSACryptoServiceProvider(1024)).ToXmlString(False))
         license.LicenseFilePath = Path.Combine(NewFolder(), "TestApplication.dlsc")
         Return license
     End Function
