@@ -27,7 +27,7 @@ Friend Module TestSupport
     Friend Function ClosedPort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim port As Integer = PortOf(listener)
         listener.Stop()
         Return port
     End Function
