@@ -23,9 +23,9 @@ Public NotInheritable Class IniAccess
 
     ''' <summary>
     ''' Leading whitespace is allowed, the name runs up to the first "]", and anything after it
-    ''' is ignored. "  [Main] ; x" gives Main, and "[]" does not match.
+    ''' is ignored. "  [Main] ; x" gives Main, while "[]" and "Note=see [docs]" do not match.
     ''' </summary>
-    Private Shared sectionDetector As New Regex("\s*\[(?<SectionName>[^\]]+?)\].*")
+    Private Shared sectionDetector As New Regex("^\s*\[(?<SectionName>[^\]]+?)\].*")
     ''' <summary>
     ''' The file name that is being accessed.
     ''' </summary>
@@ -177,14 +177,15 @@ Public NotInheritable Class IniAccess
         Set(ByVal Value As IniSection)
             Dim index As Integer = FindSection(name)
             If (index >= 0) Then
-                ' Assigning Nothing deletes an existing section. A stored section keeps its
-                ' own Name, which may differ from the name used here.
+                ' Assigning Nothing deletes an existing section, and is ignored for a missing
+                ' one. A stored section keeps its own Name, which may differ from the name used
+                ' here.
                 If Value Is Nothing Then
                     inisections.RemoveAt(index)
                 Else
                     inisections(index) = Value
                 End If
-            Else
+            ElseIf Not Value Is Nothing Then
                 inisections.Add(Value)
             End If
         End Set
@@ -232,14 +233,17 @@ Public NotInheritable Class IniAccess
 
         ' Passing False replaces the whole file rather than appending to it.
         Dim inistream As New StreamWriter(filename, False)
-        For Each insec As IniSection In inisections
-            Dim lines() As String = insec.ToLines
-            For Each iniline As String In lines
-                inistream.WriteLine(iniline)
+        Try
+            For Each insec As IniSection In inisections
+                Dim lines() As String = insec.ToLines
+                For Each iniline As String In lines
+                    inistream.WriteLine(iniline)
+                Next
+                inistream.WriteLine()
             Next
-            inistream.WriteLine()
-        Next
-        inistream.Close()
+        Finally
+            inistream.Close()
+        End Try
 
         inifile.Refresh()
         ' The stamp is refreshed so that later Writes from this instance pass the check above.

@@ -71,11 +71,11 @@ Public NotInheritable Class IniException
             errormessage = "Undefined error"
         End If
 
-        ' With parameters, the formatted text replaces the looked-up message. A formatting
-        ' failure is swallowed and leaves the earlier message in place.
+        ' With parameters, the looked-up message is formatted with them. A formatting failure
+        ' is swallowed and leaves the unformatted message in place.
         If (Not parameters Is Nothing) Then
             Try
-                errormessage = System.String.Format(System.Globalization.CultureInfo.CurrentCulture, errortext, parameters)
+                errormessage = System.String.Format(System.Globalization.CultureInfo.CurrentCulture, errormessage, parameters)
             Catch
             End Try
         End If

@@ -9,7 +9,7 @@ Public Class IniAccessTests
     Implements IDisposable
 
     Private Const Sample As String = "; Settings of the tool" & vbLf & "[Main]" & vbLf & "; the user" & vbLf & "User=Ann" & vbLf & _
-        "Mode=fast" & vbLf & vbLf & "[Paths]" & vbLf & "Home=/home/ann" & vbLf & "[Old]" & vbLf & "Gone=1" & vbLf
+        "Mode=fast" & vbLf & vbLf & "[Paths]" & vbLf & "Home=/home/ann" & vbLf & "Note=see [docs] first" & vbLf & "[Old]" & vbLf & "Gone=1" & vbLf
 
     Private demoFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IniFileTool5MDemo10.dlsc")
     Private iniFile As String = Path.Combine(NewFolder(), "tool.ini")
@@ -43,7 +43,7 @@ Public Class IniAccessTests
         Assert.Null(ini("Paths").EntryComments("Home"))
 
         ini.Write()
-        Assert.Equal(Lines("; Settings of the tool", "[Main]", "; the user", "User=Ann", "Mode=fast", "", "[Paths]", "Home=/home/ann", "", _
+        Assert.Equal(Lines("; Settings of the tool", "[Main]", "; the user", "User=Ann", "Mode=fast", "", "[Paths]", "Home=/home/ann", "Note=see [docs] first", "", _
                            "[Old]", "Gone=1", ""), File.ReadAllText(iniFile))
     End Sub
 
@@ -58,9 +58,10 @@ Public Class IniAccessTests
         ini("Paths").Comments = New String() {"paths"}
         ini.DeleteSection("old")
         ini("Extra")("Key") = "v"
+        ini("Missing") = Nothing
 
         ini.Write()
-        Assert.Equal(Lines("; Settings of the tool", "[Main]", "Mode=slow", "; new level", "Level=3", "", "; paths", "[Paths]", "Home=/home/ann", "", _
+        Assert.Equal(Lines("; Settings of the tool", "[Main]", "Mode=slow", "; new level", "Level=3", "", "; paths", "[Paths]", "Home=/home/ann", "Note=see [docs] first", "", _
                            "[Extra]", "Key=v", ""), File.ReadAllText(iniFile))
         Assert.Equal(New String() {"Main", "Paths", "Extra"}, ini.SectionNames)
     End Sub
