@@ -73,7 +73,7 @@ Imports System.Text
 
     ' Used from within the constructor automatically for consistant default property values
     Private Sub Init()
-        m_MakeDemoCertInUserSpace = 7500
+        m_ServerTimeout = DefaultServerTimeout
     End Sub
 
     ''' <summary>
@@ -88,7 +88,7 @@ Imports System.Text
     Public Sub New(ByVal ApplicationName As String, ByVal Password As String, _
            ByVal PublicKey As String)
         ' This constructor does not call Init, so the default server timeout is assigned here.
-        m_MakeDemoCertInUserSpace = MakeDemoCertInUserSpace
+        m_ServerTimeout = DefaultServerTimeout
 
 
         ' WordPattern rejects anything but letters, digits and underscores. Names over 50
@@ -156,7 +156,7 @@ Imports System.Text
         Set(ByVal Value As String())
             ' After a resource load, assigning Nothing is ignored, but a non-null array still
             ' replaces the servers.
-            If m_NoStateBasedDemos AndAlso Value Is Nothing Then
+            If m_ResourceLoaded AndAlso Value Is Nothing Then
                 Return
             End If
 
@@ -186,7 +186,7 @@ Imports System.Text
         End Set
     End Property
 
-    Private m_MakeDemoCertInUserSpace As Integer
+    Private m_ServerTimeout As Integer
 
     ''' <summary>
     ''' ServerTimeout specifies the timeout in milliseconds to use when
@@ -198,20 +198,20 @@ Imports System.Text
          DefaultValue(7500)> _
     Public Property ServerTimeout() As Integer
         Get
-            Return m_MakeDemoCertInUserSpace
+            Return m_ServerTimeout
         End Get
         Set(ByVal Value As Integer)
             If m_AsyncInProgress Then
                 Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.AsyncInProgress)
             End If
 
-            m_MakeDemoCertInUserSpace = Value
+            m_ServerTimeout = Value
         End Set
     End Property
 
 #End Region
 
-#Region " Message Property "
+#Region " Application Properties "
 
     Private m_ApplicationName As String
     Private m_Password As String
@@ -233,7 +233,7 @@ Imports System.Text
         Set(ByVal Value As String)
             ' After a resource load, the name is ignored silently. An empty value is also
             ' ignored rather than rejected.
-            If m_NoStateBasedDemos Then
+            If m_ResourceLoaded Then
                 Return
             End If
 
@@ -282,7 +282,7 @@ Imports System.Text
             If Not Me.DesignMode Then
                 LoadResources(System.Reflection.Assembly.GetCallingAssembly, m_ResourceName)
                 ' The loaded values take precedence over later property settings
-                m_NoStateBasedDemos = True
+                m_ResourceLoaded = True
             End If
         End Set
     End Property
@@ -302,7 +302,7 @@ Imports System.Text
         Set(ByVal Value As String)
             ' After a resource load the key is ignored. Otherwise any value, including an
             ' empty one, is accepted without checks.
-            If m_NoStateBasedDemos Then
+            If m_ResourceLoaded Then
                 Return
             End If
 
@@ -333,7 +333,7 @@ Imports System.Text
                 Throw New ArgumentException(MachineLicenseException.GetLocalizedString("InvalidParameter"), "PasswordString")
             End If
 
-            If m_NoStateBasedDemos Then
+            If m_ResourceLoaded Then
                 Return
             End If
 
@@ -358,7 +358,7 @@ Imports System.Text
         End Get
         Set(ByVal Value As Integer)
 
-            If m_NoStateBasedDemos Then
+            If m_ResourceLoaded Then
                 Return
             End If
 
@@ -1037,14 +1037,14 @@ Imports System.Text
 
     ' Loads the stored certificate; a missing or corrupted file leaves no certificate
     Private Sub LoadLicense()
-        Dim nm As New XmlDocument
+        Dim doc As New XmlDocument
 
         Try
 
             ' Failures here, including a NoApplication exception from LicenseFilePath, are
             ' swallowed and reported as a missing certificate.
-            nm.Load(Me.LicenseFilePath)
-            Me.m_StoredCertificate = nm
+            doc.Load(Me.LicenseFilePath)
+            Me.m_StoredCertificate = doc
         Catch ex As Exception
             Trace.WriteLine(ex.Message)
             ' Ignore exceptions in load of filepath
@@ -1152,7 +1152,7 @@ Imports System.Text
 
             ' The timeout applies to each server request separately, in milliseconds. Three
             ' unreachable servers at the 7500 default can block for about 22.5 seconds.
-            cr.Timeout = Me.m_MakeDemoCertInUserSpace
+            cr.Timeout = Me.m_ServerTimeout
             cr.AllowAutoRedirect = True
 
             ' Servers are tried in array order. ServerError and NoSuchApplication move on to
@@ -1398,13 +1398,13 @@ Imports System.Text
     ' Names and passwords are limited to word characters
     Friend Shared WordPattern As New Regex("^\w+$")
 
-    Private m_NoStateBasedDemos As Boolean
+    Private m_ResourceLoaded As Boolean
     Private m_AsyncInProgress As Boolean
     Private OkayDemoNoServers As Boolean
     Private m_DoNotDowngradeActivation As Boolean
     Private m_AutomationInstallChecked As Boolean
 
-    Private Const MakeDemoCertInUserSpace As Integer = 7500   ' default server timeout in milliseconds
+    Private Const DefaultServerTimeout As Integer = 7500   ' in milliseconds
     Friend Const BetaClientName As String = "DLSBeta10Client"
 
     Private Const INTERNET_CONNECTION_MODEM As Integer = 1
