@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Friend NotInheritable Class IniEntry
 
     Private Const valueoffset As Integer = 0
-    Private entrylines As String()
+    Private entrycomments As String()
     Private keystr As String
     Private valuestr As String
 
@@ -17,17 +17,17 @@ Friend NotInheritable Class IniEntry
     ''' C:\x=y" gives key "Path " and value " C:\x=y". A key needs at least one character, so
     ''' "=v" fails.
     ''' </summary>
-    Private Shared sValueValidator As New Regex("\s*([^=]+?)=(.*)")
+    Private Shared sEntryValidator As New Regex("\s*([^=]+?)=(.*)")
 
     ''' <summary>
     ''' Instantiates a new entry.  
     ''' </summary>
     ''' <param name="keystr">Key name to be used</param>
     ''' <param name="valuestr">INI file string value</param>
-    ''' <param name="entrylines">Content lines.</param>
+    ''' <param name="commentlines">Comment lines that lead the entry.</param>
     ''' <remarks>Value should be string.Empty rather than null.</remarks>
-    Public Sub New(ByVal keystr As String, ByVal valuestr As String, ByVal entrylines() As String)
-        Me.Comments = entrylines
+    Public Sub New(ByVal keystr As String, ByVal valuestr As String, ByVal commentlines() As String)
+        Me.Comments = commentlines
         Me.Key = keystr
         Me.Value = valuestr
     End Sub
@@ -40,13 +40,13 @@ Friend NotInheritable Class IniEntry
     ''' </summary>
     Public Property Comments() As String()
         Get
-            Return entrylines
+            Return entrycomments
         End Get
         Set(ByVal Value As String())
             ' All comments must begin with semicolon.  This routine
             ' enforces this for all comment accesses
             IniAccess.PrefixComments(Value)
-            entrylines = Value
+            entrycomments = Value
         End Set
     End Property
 
@@ -87,8 +87,8 @@ Friend NotInheritable Class IniEntry
     ''' </summary>
     Friend Sub Parse(ByVal line As String)
         Dim match As Match
-        SyncLock sValueValidator
-            match = sValueValidator.Match(line)
+        SyncLock sEntryValidator
+            match = sEntryValidator.Match(line)
         End SyncLock
 
         If (Not match.Success) Then

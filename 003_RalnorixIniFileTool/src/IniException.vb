@@ -102,7 +102,7 @@ Public NotInheritable Class IniException
                 If (rm Is Nothing) Then
                     ' Messages must be embedded as an Errors resource under this class's
                     ' namespace, in this class's assembly.
-                    Dim baseName As [String] = GetType(IniException).Namespace & ".Errors"
+                    Dim baseName As String = GetType(IniException).Namespace & ".Errors"
 
                     ' Create a ResourceManager instance able to load strings resources with the name [baseName].Errors.resources
                     ' Note: make resources "Embedded resource" for easier deployment/localization
