@@ -13,7 +13,7 @@ Public Class INIFileToolDemoInstaller
     'Refers to the resource location in the registry if available.
     Private resourceLocation As String = "SOFTWARE\Fabrikam, Inc.\Fabrikam INI File Toolkit"
     Private resourceName As String = "VS2003Demo"
-    Private seperator As String = Path.DirectorySeparatorChar
+    Private separator As String = Path.DirectorySeparatorChar
 
     Private appTitle As String = "INI File Toolkit Demo Installer" 'title of the message box.
     Private errString As String = "Error occurred installing INI File Toolkit Demo - "
@@ -78,18 +78,16 @@ Public Class INIFileToolDemoInstaller
     'and return the result as the exit code.
     Private Sub VSInstall_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        Dim currPath As String = cmdArg5a
-        Dim resource As String = cmdArg6 + cmdArg4 + cmdArg6a
-        Dim cmdArg3 As String
+        Dim currPath As String
 
         Dim errVal As Integer = 0
         Dim cmdLine As String = Command().Trim.ToLower()
         Dim regKey As RegistryKey
         Dim AppVersion As String
-        Dim ResourceGUID As String
-        Dim lastidx As Integer
+        Dim serverUrl As String
+        Dim resultCode As Integer
 
-        Dim IsUninstall As Boolean
+        Dim deleteDemoFile As Boolean
 
         Dim res As Ralnorix.MachineLicense.InstallErrorResults
 
@@ -98,7 +96,7 @@ Public Class INIFileToolDemoInstaller
         If cmdLine = cmdArg1 + cmdArg2 Then 'Process uninstall only
             'first, ask the registry for the version value.
             'if it is missing, delete the demo license file
-            IsUninstall = False
+            deleteDemoFile = False
             Try
 
                 regKey = Registry.LocalMachine.OpenSubKey(resourceLocation)
@@ -107,21 +105,21 @@ Public Class INIFileToolDemoInstaller
                 ' deletion. The value read is named VS2003DemoVersion.
                 AppVersion = regKey.GetValue(resourceName + versionText).ToString
                 If (AppVersion.Length = 0) Then 'No value was present.
-                    IsUninstall = True
+                    deleteDemoFile = True
                 End If
 
             Catch
-                IsUninstall = True
+                deleteDemoFile = True
             End Try
 
             'delete the VS Demo file(s)
             currPath = Application.ExecutablePath
             ' This path has no trailing separator, so one is added before the file name.
-            currPath = currPath.Substring(0, currPath.LastIndexOf(seperator))
+            currPath = currPath.Substring(0, currPath.LastIndexOf(separator))
             Try
                 ' The file name matches ClientLicense1.ResourceName plus the .dlsc extension;
                 ' delete errors are ignored so the uninstall still finishes.
-                If (IsUninstall) Then File.Delete(currPath + seperator + serverService2)
+                If (deleteDemoFile) Then File.Delete(currPath + separator + serverService2)
             Catch
             End Try
             Me.Close()
@@ -129,25 +127,23 @@ Public Class INIFileToolDemoInstaller
         ElseIf cmdLine = cmdArg1bb + cmdArg2 Then
 
             Try
-                cmdArg3 = serverService
-
                 ' The server address swaps the "www" host label in serverService for "dls" and
                 ' appends DlsServer and activator.asmx as path segments.
-                ResourceGUID = cmdArg3.Replace(paramdlsw + paramdlsw + paramdlsw, paramdls1) + paramslash + dlsServerService + paramslash + shortVersion + paramdot + longVersion
+                serverUrl = serverService.Replace(paramdlsw + paramdlsw + paramdlsw, paramdls1) + paramslash + dlsServerService + paramslash + shortVersion + paramdot + longVersion
 
-                Me.ClientLicense1.LicenseServers = New String() {ResourceGUID}
+                Me.ClientLicense1.LicenseServers = New String() {serverUrl}
 
-                res = Me.ClientLicense1.InstallDemo(CType(1, InstallationModes))
+                res = Me.ClientLicense1.InstallDemo(InstallationModes.SyncActivationRequired)
 
                 Select Case res
                     Case InstallErrorResults.Success, InstallErrorResults.LicenseAlreadyPresent 'do nothing
 
                     Case Else
-                        lastidx = CType(res, Integer)
+                        resultCode = CType(res, Integer)
                         ' Only results numbered 100 or more reach the exit code; any lower failure
                         ' leaves it at 0, the same as success.
-                        If lastidx >= 100 Then
-                            errVal = lastidx
+                        If resultCode >= 100 Then
+                            errVal = resultCode
                         End If
                 End Select
 
@@ -164,20 +160,18 @@ Public Class INIFileToolDemoInstaller
             Me.Close()
         ElseIf cmdLine = cmdArg5 + cmdArg6 Then
             Try
-                cmdArg3 = serverService
+                serverUrl = serverService.Replace(paramdlsw + paramdlsw + paramdlsw, paramdls1) + paramslash + dlsServerService + paramslash + shortVersion + paramdot + longVersion
 
-                ResourceGUID = cmdArg3.Replace(paramdlsw + paramdlsw + paramdlsw, paramdls1) + paramslash + dlsServerService + paramslash + shortVersion + paramdot + longVersion
+                Me.ClientLicense1.LicenseServers = New String() {serverUrl}
 
-                Me.ClientLicense1.LicenseServers = New String() {ResourceGUID}
-
-                res = Me.ClientLicense1.InstallDemo(CType(1, InstallationModes))
+                res = Me.ClientLicense1.InstallDemo(InstallationModes.SyncActivationRequired)
                 Select Case res
                     Case InstallErrorResults.Success, InstallErrorResults.LicenseAlreadyPresent 'do nothing
 
                     Case Else
-                        lastidx = CType(res, Integer)
-                        If lastidx >= 100 Then
-                            errVal = lastidx
+                        resultCode = CType(res, Integer)
+                        If resultCode >= 100 Then
+                            errVal = resultCode
                         End If
                 End Select
             Catch expt As Exception
